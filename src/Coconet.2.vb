@@ -401,7 +401,7 @@ Module coconet
         WriteStatus("Listening for calls on TCP Port " & CStr(TcpPort))
     End Sub
     Private Sub AcceptCallback(ByVal ar As System.IAsyncResult)
-        System.Threading.Thread.CurrentThread.Name = "AcceptCallback"
+        If System.Threading.Thread.CurrentThread.Name Is Nothing Then System.Threading.Thread.CurrentThread.Name = "AcceptCallback"
         If TcpClt Is Nothing And MdmHookState = ModemHookState.OnHook Then
             TcpClt = TcpSvr.EndAccept(ar)
             WriteStatus("Connected to " & CType(TcpClt.RemoteEndPoint, Net.IPEndPoint).ToString)
@@ -423,7 +423,7 @@ Module coconet
     End Sub
 
     Private Sub ReceiveCallback(ByVal ar As System.IAsyncResult)
-        System.Threading.Thread.CurrentThread.Name = "ReceiveCallback"
+        If System.Threading.Thread.CurrentThread.Name Is Nothing Then System.Threading.Thread.CurrentThread.Name = "ReceiveCallback"
 
         Dim recvByt As Integer
         RcvBuf = CType(ar.AsyncState, Byte())
@@ -577,6 +577,7 @@ Module coconet
             MdmCmdStr = ""
             Exit Sub
         End If
+        MdmCmdStr = MdmCmdStr.Trim(Chr(13))
         'handle command sets beginning with '!' (example: !STATUS)
         If MdmCmdStr.StartsWith("!") Then 'it's a command
             CoCoNetSpaceDelimited(MdmCmdStr)
@@ -675,13 +676,13 @@ Module coconet
             MdmCmdStr = ""
         End If
 
-        'Set echo control switch
+        'Set result codes on/off (quiet) switch
         If InStr(MdmCmdStr, "Q") Then
             strTmp = Mid(MdmCmdStr, InStr(MdmCmdStr, "Q") + 1, 1)
             If Val(strTmp) > 1 Then
                 MdmErr = MDM_ERROR
             Else
-                MdmEcho = Val(strTmp)
+                MdmResultCodes = Val(strTmp)
             End If
             MdmCmdStr = ""
         End If
@@ -920,6 +921,7 @@ SkipIPformatting: 'label
                 Else
                     tempFile = filePath
                 End If
+                FileForCoCo = tempFile
                 Dim OFfi As New System.IO.FileInfo(tempFile)
                 If System.IO.File.Exists(tempFile) Then
                     Dim fileSize As UInt32 = OFfi.Length

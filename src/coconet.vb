@@ -553,7 +553,7 @@ Module CoCoNet
 
     Private Sub AcceptCallback(ByVal ar As IAsyncResult)
         ' Thread is running in the background.
-        Thread.CurrentThread.Name = "AcceptCallback"
+        If Thread.CurrentThread.Name Is Nothing Then Thread.CurrentThread.Name = "AcceptCallback"
         ' If there is no client already, we accept the client and begin receiving from them.
         ' If a client is already connected, we send them a busy message and shut down the socket that was created to Accept.
         ' Then continue accepting connections.
@@ -590,7 +590,7 @@ Module CoCoNet
     Private Sub ReceiveCallback(ByVal ar As IAsyncResult)
 
         ' Thread is running in the background.
-        Thread.CurrentThread.Name = "ReceiveCallback"
+        If Thread.CurrentThread.Name Is Nothing Then Thread.CurrentThread.Name = "ReceiveCallback"
 
         ' This function runs in a thread owned by the TcpClt object.
         ' It keeps going until the client disconnects.
@@ -1172,6 +1172,7 @@ Module CoCoNet
                 Else
                     FileKey = filename
                 End If
+                FileForCoCo = FileKey
 
                 ' Find out how many bytes the file is.
                 ' Variable containing the file's length in bytes.
@@ -1197,7 +1198,7 @@ Module CoCoNet
                 Try
                     Console.WriteLine(Fields)
                     Dim drivenumD As Integer = CInt(Val(Fields(1)))
-                    If drivenumD > 3 Then Ser.Write("E") ' Don't mount a disk!
+                    If drivenumD > 3 Then Ser.Write("E") : Exit Sub ' Don't mount a disk!
                     Dim srcfn_CoCo As String = Fields(2)
                     Console.WriteLine(srcfn_CoCo)
                     srcfn_CoCo = srcfn_CoCo.Replace(Chr(34), " "c)
@@ -1205,7 +1206,7 @@ Module CoCoNet
                     Dim cocofn As String = Fields(3)
                     cocofn = cocofn.Replace(Chr(34), " "c)
                     cocofn = cocofn.Trim
-                    If cocofn.Length < 2 Or cocofn.Length > 12 Or Not cocofn.Contains(".") Then Ser.Write("E") ' DOS file chars 1-12 "NAME.EXT"
+                    If cocofn.Length < 2 Or cocofn.Length > 12 Or Not cocofn.Contains(".") Then Ser.Write("E") : Exit Sub ' DOS file chars 1-12 "NAME.EXT"
                     Dim ftype As String = Fields(4)
                     ftype = ftype.Replace(Chr(34), " "c)
                     ftype = ftype.Trim
@@ -1317,7 +1318,7 @@ Module CoCoNet
                         'Round the size up to the next multiple of 256.
                         imagesize += (256 - (imagesize Mod 256))
                         Dim tot_sector_num As UInt32 = imagesize \ 256
-                        SectorBuffer.Initialize()
+                        Array.Clear(SectorBuffer, 0, SectorBuffer.Length)
                         If pos < tot_sector_num Then
                             FileTempData.Seek(pos * 256, SeekOrigin.Begin)
                             FileTempData.Read(SectorBuffer, 0, 256)
