@@ -32,7 +32,7 @@ Public Class BothProgramsTests
                 Assert.Equal("HI" & vbCr, Encoding.ASCII.GetString(hi))
             End Using
             Assert.Equal(vbCr & "3" & vbCr, coco.ReceiveText(3))
-            Assert.Equal(vbCr & "8" & vbCr, coco.Ask("ATD 127.0.0.1:" & Coco.FreePort(), 3))
+            Assert.Equal(vbCr & "8" & vbCr, coco.Ask("ATDT 127000000001:" & Coco.FreePort(), 3))
             Assert.Equal(vbCr & "6" & vbCr, coco.Ask("ATD nosuchhost.invalid:23", 3))
         End Using
         bbs.Stop()
@@ -92,17 +92,27 @@ Public Class BothProgramsTests
     Public Sub Drive_MountsLocalAndUrlImages_MissingAnswersE(program As Integer)
         Using coco As New Coco(program)
             coco.MakeDisk("disk0.dsk")
+            Dim remote As Byte() = Enumerable.Range(0, 161280).Select(Function(i) CByte(i Mod 251)).ToArray()
+            Directory.CreateDirectory(coco.PathOf("ftp"))
+            File.WriteAllBytes(Path.Combine(coco.PathOf("ftp"), "remote.dsk"), remote)
             coco.Start(Coco.Settings(program))
             Assert.Equal("0", coco.Ask("@DRIVE::0::disk0.dsk", 1))
             Assert.Equal("E", coco.Ask("@DRIVE::1::nosuch.dsk", 1))
             If program = 2 Then Assert.Equal("0", coco.Ask("DRIVE::1::disk0.dsk", 1))
-            Dim remote As Byte() = Enumerable.Range(0, 161280).Select(Function(i) CByte(i Mod 251)).ToArray()
             Dim url As String = Nothing
             Using web As HttpListener = Coco.ServeHttp(remote, url)
                 Assert.Equal("0", coco.Ask("@DRIVE::2::" & url, 1))
             End Using
+            Dim ftp As Process = Coco.ServeFtp(coco.PathOf("ftp"), url)
+            Try
+                Assert.Equal("0", coco.Ask("@DRIVE::3::" & url & "remote.dsk", 1))
+            Finally
+                ftp.Kill()
+            End Try
             coco.Send("!DSKI$ 2 17 2" & vbCr)
             Assert.Equal(remote.Skip(307 * 256).Take(256), coco.Receive(256))
+            coco.Send("!DSKI$ 3 17 3" & vbCr)
+            Assert.Equal(remote.Skip(308 * 256).Take(256), coco.Receive(256))
         End Using
     End Sub
 

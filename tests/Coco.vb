@@ -211,6 +211,24 @@ Public NotInheritable Class Coco
         Return web
     End Function
 
+    ' Serves folder over FTP on 127.0.0.1 (anonymous, Debian's pyftpdlib) until the process is
+    ' ended; url is where the folder is.
+    Public Shared Function ServeFtp(folder As String, ByRef url As String) As Process
+        Dim port As Integer = FreePort()
+        url = "ftp://127.0.0.1:" & port & "/"
+        Dim ftp As Process = Process.Start("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & port & " -d " & folder)
+        Dim deadline As DateTime = DateTime.Now.AddSeconds(10)
+        Do
+            Try
+                Using probe As New TcpClient("127.0.0.1", port)
+                End Using
+                Return ftp
+            Catch ex As SocketException When DateTime.Now < deadline
+                Thread.Sleep(100)
+            End Try
+        Loop
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each p As Process In {Server, Socat}
             If p IsNot Nothing AndAlso Not p.HasExited Then p.Kill()
