@@ -56,7 +56,7 @@ Namespace Global.System.IO.Ports
         End Sub
 
         Private Sub ReadLoop()
-            Dim chunk(Math.Max(ReadBufferSize, 1) - 1) As Byte
+            Dim chunk(ReadBufferSize - 1) As Byte
             Do
                 Dim n As Integer
                 Try
