@@ -964,6 +964,7 @@ Module CoCoNet
 
         ' Output entered text to display if Echo is set to enabled (true):
         If MdmEcho = ModemEcho.EchoOn Then Ser.Write(CmdStr)
+        If Not MdmCmdStr.EndsWith(vbCr) Then Exit Sub ' Wait for the CR that ends the command.
 
         ' Strip all "+" characters out of the command string.
         MdmCmdStr = MdmCmdStr.Replace("+", "")

@@ -29,7 +29,12 @@ Public Class Program1Tests
         Using coco As New Coco(1)
             coco.Start(Coco.Settings(1, mode:=0))
             Assert.Equal(vbCr & "0" & vbCr, coco.Ask("AT", 3))
-            coco.Send("ATI" & vbCr)
+            ' a key at a time, as typed at a terminal: no answer before the CR
+            For Each key As Char In "ATI"
+                coco.Send(key)
+                Assert.Equal("", coco.Rest(300))
+            Next
+            coco.Send(vbCr)
             Assert.StartsWith("Internet Modem Emulator v6.7.29.1", coco.ReceiveUntil(vbCr & "0" & vbCr))
             Assert.Equal(vbCr & "OK" & vbCr, coco.Ask("ATV1", 4))
             Assert.Equal(vbCr & "OK" & vbCr, coco.Ask("ATE1", 4))
