@@ -816,6 +816,7 @@ SkipIPformatting: 'label
             TcpClt.EndConnect(ar)
         Catch sKey As Net.Sockets.SocketException
             WriteStatus(sKey.Message)
+            TcpClt = Nothing
             MdmCmdMode = True
             ModemError(NO_ANSWER)
             Exit Sub

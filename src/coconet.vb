@@ -1673,6 +1673,7 @@ Module CoCoNet
             TcpClt.EndConnect(ar)
         Catch ex As SocketException
             WriteStatus(ex.Message)
+            TcpClt = Nothing
             MdmCmdMode = True
             ModemError(NO_ANSWER)
             Return

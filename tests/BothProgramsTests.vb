@@ -8,11 +8,12 @@ Imports Xunit
 Public Class BothProgramsTests
 
     <Theory, InlineData(1), InlineData(2)>
-    Public Sub DialOut_NegotiatesCarriesDataAndHangsUp(program As Integer)
+    Public Sub DialOut_NegotiatesCarriesDataAndHangsUp_FailedDialsLeaveTheLineFree(program As Integer)
         Dim bbs As New TcpListener(IPAddress.Loopback, 0)
         bbs.Start()
+        Dim port As Integer = Coco.FreePort()
         Using coco As New Coco(program)
-            coco.Start(Coco.Settings(program, mode:=0) & " LINESIZE=40")
+            coco.Start(Coco.Settings(program, port, 0) & " LINESIZE=40")
             coco.Send("ATD 127.0.0.1:" & CType(bbs.LocalEndpoint, IPEndPoint).Port & vbCr)
             Using peer As TcpClient = bbs.AcceptTcpClient(), s As NetworkStream = peer.GetStream()
                 s.ReadTimeout = 10000
@@ -34,6 +35,9 @@ Public Class BothProgramsTests
             Assert.Equal(vbCr & "3" & vbCr, coco.ReceiveText(3))
             Assert.Equal(vbCr & "8" & vbCr, coco.Ask("ATDT 127000000001:" & Coco.FreePort(), 3))
             Assert.Equal(vbCr & "6" & vbCr, coco.Ask("ATD nosuchhost.invalid:23", 3))
+            Using caller As New TcpClient("127.0.0.1", port)
+                Assert.Equal(vbCr & "1" & vbCr, coco.ReceiveText(3))
+            End Using
         End Using
         bbs.Stop()
     End Sub
