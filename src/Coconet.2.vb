@@ -543,6 +543,11 @@ Module coconet
         msg = Date.Now.ToShortDateString & " " & _
             Date.Now.ToLongTimeString & " - " & msg
         Console.WriteLine(msg)
+        If keepLog Then
+            Dim sw As New IO.StreamWriter(logFile, True)
+            sw.WriteLine(msg)
+            sw.Close()
+        End If
     End Sub
     'Code for Serial Events
     Private Sub SerClosedEvent(ByVal sender As Object, ByVal e As System.IO.Ports.SerialErrorReceivedEventArgs) Handles Ser.ErrorReceived

@@ -4,14 +4,18 @@ Imports Xunit
 Public Class Program2Tests
 
     <Fact>
-    Public Sub Start_TakesItsOwnKeysAndAnswersAT()
+    Public Sub Start_TakesItsOwnKeysAnswersATAndKeepsLog()
         Using coco As New Coco(2)
             Dim port As Integer = Coco.FreePort()
-            coco.Start("COMPORT=1 BAUD=19200 STOPBITS=2 TCPPORT=" & port, "Listening for calls")
+            coco.Start("COMPORT=1 BAUD=19200 STOPBITS=2 KEEPLOG=True TCPPORT=" & port, "Listening for calls")
             Assert.Contains("COCONET SERVER 1.28 BETA", coco.Console)
             Assert.Contains("Opening COM1,19200,8,None,2,None", coco.Console)
             Assert.Contains("Listening for calls on TCP Port " & port, coco.Console)
             Assert.Equal(vbCr & "0" & vbCr, coco.Ask("AT", 3))
+            Assert.Equal("0", coco.Ask("!STATUS", 1))
+            Dim log As String = IO.File.ReadAllText(coco.PathOf("coconet.log"))
+            Assert.Contains(" - Opening COM1,19200,8,None,2,None", log)
+            Assert.Contains(" - !STATUS", log)
         End Using
     End Sub
 
