@@ -27,6 +27,7 @@ Module coconet
     Private TcpMsg As Net.Sockets.Socket    'Client socket for BUSY messages
     Private RcvBuf() As Byte    'Bytes received from internet host
     Private XmtBuf() As Byte    'Bytes received from RS-232 port (from CoCo)
+    Private RcvKept As Integer  'Bytes of a telnet command cut off at the end of a chunk, kept at the start of RcvBuf
     Private SerByt As Integer   'Number of bytes actually read from RS-232 port
     Private Throttle As Integer 'This number of millisecondsbetween bytes sent to
     '                            slow down talkative modems and text file transfers
@@ -357,7 +358,7 @@ Module coconet
             Console.Write("Stop Bits (" & CStr(CInt(Ser.StopBits)) & ")= ")
             sVal = Console.ReadLine()
             If sVal.Length <> 0 Then
-                Ser.StopBits = CInt(Val(sVal))
+                Ser.StopBits = If(Val(sVal) = 1.5, IO.Ports.StopBits.OnePointFive, CInt(Val(sVal)))
             End If
         End If
         Console.WriteLine("")
@@ -429,6 +430,8 @@ Module coconet
         RcvBuf = CType(ar.AsyncState, Byte())
         Try
             recvByt = TcpClt.EndReceive(ar)
+        Catch ex As Net.Sockets.SocketException
+            recvByt = 0 'the host reset the connection: hang up as on a close
         Catch
             Exit Sub 'might occur if another site tries to connect why
         End Try                     '(busy signal) we do not already have a connection
@@ -443,17 +446,24 @@ Module coconet
             Exit Sub
         Else
             If Not MdmCmdMode Then
-                ProcessIncoming(recvByt)
+                ProcessIncoming(RcvKept + recvByt)
             End If
         End If
-        TcpClt.BeginReceive(RcvBuf, 0, RcvBuf.Length, Net.Sockets.SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallback), RcvBuf)
+        TcpClt.BeginReceive(RcvBuf, RcvKept, RcvBuf.Length - RcvKept, Net.Sockets.SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallback), RcvBuf)
     End Sub
     Public Sub ProcessIncoming(ByVal numbytes As Integer)
         Dim znum As Integer
         znum = 0
+        RcvKept = 0
         For zz As Integer = znum To numbytes - 1
             Select Case RcvBuf(zz)
                 Case TN_IAC 'process inhibition command
+                    'a command cut off at the end of the chunk is kept at the start of RcvBuf, for the next chunk to finish
+                    If zz + 2 >= numbytes OrElse (RcvBuf(zz + 1) = TN_SB AndAlso Array.IndexOf(RcvBuf, CByte(TN_SE), zz + 2, numbytes - zz - 2) < 0) Then
+                        RcvKept = numbytes - zz
+                        Array.Copy(RcvBuf, zz, RcvBuf, 0, RcvKept)
+                        Exit For
+                    End If
                     Dim byt(2) As Byte
                     byt(0) = TN_IAC
                     zz += 1
@@ -531,11 +541,14 @@ Module coconet
                     WriteStatus("Remote initiated disconnect")
                 End If
             Catch ex As Exception
+                TcpClt.Close()
+                TcpClt = Nothing
                 WriteStatus("Locally initiated disconnect, already offline")
             End Try
         Else
             WriteStatus("Locally initiated disconnect, already offline")
         End If
+        RcvKept = 0
         MdmCmdMode = True 'data carrier lost hence cmd mode
     End Sub
     'status writer
@@ -558,7 +571,7 @@ Module coconet
         Ser.Read(XmtBuf, 0, SerByt)
         Dim rcvStr As String = Text.Encoding.ASCII.GetString(XmtBuf, 0, SerByt)
         Console.Write(rcvStr)
-        If InStr(rcvStr, "+++") Then swGuardTimer.Start()
+        If InStr(rcvStr, "+++") Then swGuardTimer.Start() Else swGuardTimer.Stop() 'data within the guard time: no escape
         If MdmCmdMode Then
             ProcessMdmCmd(rcvStr)
         Else
@@ -807,20 +820,22 @@ SkipIPformatting: 'label
         'check all other error codes of ModemErrorCode array
         Dim lClientEndPoint As New Net.IPEndPoint(hostIP, port)
         Try
-            TcpClt = New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, _
+            TcpClt = New Net.Sockets.Socket(hostIP.AddressFamily, _
                                                                     Net.Sockets.SocketType.Stream, _
                                                                     Net.Sockets.ProtocolType.Tcp)
-            TcpClt.BeginConnect(lClientEndPoint, New AsyncCallback(AddressOf DialOutConnected), Nothing)
+            TcpClt.BeginConnect(lClientEndPoint, New AsyncCallback(AddressOf DialOutConnected), TcpClt)
         Catch snx As Net.Sockets.SocketException
             ModemError(NO_DIAL_TONE)
             WriteStatus(snx.Message)
         End Try
     End Sub
     Private Sub DialOutConnected(ByVal ar As System.IAsyncResult)
+        If ar.AsyncState IsNot TcpClt Then Exit Sub 'hung up before the call was answered
         Try
             TcpClt.EndConnect(ar)
         Catch sKey As Net.Sockets.SocketException
             WriteStatus(sKey.Message)
+            TcpClt.Close()
             TcpClt = Nothing
             MdmCmdMode = True
             ModemError(NO_ANSWER)
@@ -907,32 +922,40 @@ SkipIPformatting: 'label
 
         Select Case sArray(0)
             Case "@DRIVE"
-                Dim drivenum As Double = Val(sArray(1))
-                Dim dskpath As String = sArray(2)
-                MountDisk(drivenum, dskpath, True)
+                Try
+                    Dim drivenum As Double = Val(sArray(1))
+                    Dim dskpath As String = sArray(2)
+                    MountDisk(drivenum, dskpath, True)
+                Catch ex As Exception
+                    Ser.Write("E") 'no such drive, or no path
+                End Try
             Case "@OPENFILE"
                 'alphanumerically tokenise standard virtual file
                 Dim starOFF() As Byte = {0, 0, 0, 0}
                 'file format to transfer file size in bytes - simply an unsigned long
-                Dim filePath As String = sArray(1)
-                Dim tempFile As String
-                filePath = filePath.Replace(Chr(34), " ")
-                filePath = filePath.Trim()
-                If filePath.ToLower.StartsWith("http://") Then
-                    tempFile = System.IO.Path.GetTempFileName
-                    SaveHTTPFile(filePath, tempFile)
-                ElseIf filePath.ToLower.StartsWith("ftp://") Then
-                    tempFile = System.IO.Path.GetTempFileName
-                    SaveFTPFile(filePath, tempFile)
-                Else
-                    tempFile = filePath
-                End If
-                FileForCoCo = tempFile
-                Dim OFfi As New System.IO.FileInfo(tempFile)
-                If System.IO.File.Exists(tempFile) Then
-                    Dim fileSize As UInt32 = OFfi.Length
-                    starOFF = System.BitConverter.GetBytes(fileSize)
-                End If
+                Try
+                    Dim filePath As String = sArray(1)
+                    Dim tempFile As String
+                    filePath = filePath.Replace(Chr(34), " ")
+                    filePath = filePath.Trim()
+                    If filePath.ToLower.StartsWith("http://") Then
+                        tempFile = System.IO.Path.GetTempFileName
+                        SaveHTTPFile(filePath, tempFile)
+                    ElseIf filePath.ToLower.StartsWith("ftp://") Then
+                        tempFile = System.IO.Path.GetTempFileName
+                        SaveFTPFile(filePath, tempFile)
+                    Else
+                        tempFile = filePath
+                    End If
+                    FileForCoCo = tempFile
+                    Dim OFfi As New System.IO.FileInfo(tempFile)
+                    If System.IO.File.Exists(tempFile) Then
+                        Dim fileSize As UInt32 = OFfi.Length
+                        starOFF = System.BitConverter.GetBytes(fileSize)
+                    End If
+                Catch ex As Exception
+                    'no file named: it has no bytes
+                End Try
                 For byI As Integer = 3 To 0 Step -1
                     Ser.Write(CStr(starOFF(byI)))
                 Next
@@ -1012,10 +1035,11 @@ SkipIPformatting: 'label
     End Sub
     Private Sub SaveHTTPFile(ByVal url As String, ByVal SaveFile As String)
         'This function writes the requested file from the web for later reading by coco
+        Dim myresponse As System.Net.HttpWebResponse = Nothing
+        Dim br As IO.BinaryWriter = Nothing
         Try
             Dim myrequest As System.Net.HttpWebRequest = System.Net.WebRequest.Create(url)
-            Dim myresponse As System.Net.HttpWebResponse = myrequest.GetResponse()
-            Dim br As IO.BinaryWriter
+            myresponse = myrequest.GetResponse()
             Dim nrecvd As Integer
             Dim responsestream As IO.Stream = myresponse.GetResponseStream()
             Dim buf(4096) As Byte
@@ -1033,17 +1057,22 @@ SkipIPformatting: 'label
             Loop Until nrecvd <= 0
             br.Close()
         Catch ex As Exception
-
+            'a failed download leaves no file, so that it is not taken for the one asked for
+            If br IsNot Nothing Then br.Close()
+            System.IO.File.Delete(SaveFile)
+        Finally
+            If myresponse IsNot Nothing Then myresponse.Close()
         End Try
 
     End Sub
     'extend ::FTP support
     Private Sub SaveFTPFile(ByVal url As String, ByVal SaveFile As String)
         'This function writes the requested file from the web for later reading by coco
+        Dim myresponse As System.Net.FtpWebResponse = Nothing
+        Dim br As IO.BinaryWriter = Nothing
         Try
             Dim myrequest As System.Net.FtpWebRequest = System.Net.WebRequest.Create(url)
-            Dim myresponse As System.Net.FtpWebResponse = myrequest.GetResponse
-            Dim br As IO.BinaryWriter
+            myresponse = myrequest.GetResponse
             Dim nrecvd As Integer
             Dim responsestream As IO.Stream = myresponse.GetResponseStream
             Dim buf(4096) As Byte
@@ -1061,7 +1090,11 @@ SkipIPformatting: 'label
             Loop Until nrecvd <= 0
             br.Close()
         Catch ex As Exception
-
+            'a failed download leaves no file, so that it is not taken for the one asked for
+            If br IsNot Nothing Then br.Close()
+            System.IO.File.Delete(SaveFile)
+        Finally
+            If myresponse IsNot Nothing Then myresponse.Close()
         End Try
 
     End Sub

@@ -149,6 +149,7 @@ Module CoCoNet
 
     Private RcvBuf() As Byte ' Used to receive a stream of characters from socket.
     Private XmtBuf() As Byte ' Used to build a string to transmit to socket.
+    Private RcvKept As Integer ' Bytes of a telnet command cut off at the end of a chunk, kept at the start of RcvBuf.
     Private SerByt As Integer
     Private sp As Integer
     Private lsn As UInt32
@@ -420,7 +421,7 @@ Module CoCoNet
                         Readout = CBool(values(1).Trim)
                     Case "KEEPLOG"
                         keepLog = CBool(values(1).Trim)
-                    Case "BSSNAME"
+                    Case "BSSNAME", "BBSNAME"
                         msg = System.Text.Encoding.ASCII.GetBytes(values(1).Trim & " is currently in use." & vbCrLf & vbCrLf & _
                           "Please try again soon!" & vbCrLf & vbCrLf & _
                           "While you're waiting...give Riverside Board a call..." & vbCrLf & _
@@ -492,7 +493,7 @@ Module CoCoNet
             Console.Write("For CoCo bitbanger/printer/serial cable, use 2 stop bits!" & vbCrLf)
             Console.Write("Stop bits (" & CInt(Ser.StopBits) & ")? = ")
             userResponse = Console.ReadLine()
-            If Not userResponse.Length = 0 Then Ser.StopBits = CInt(Val(userResponse))
+            If Not userResponse.Length = 0 Then Ser.StopBits = If(Val(userResponse) = 1.5, StopBits.OnePointFive, CInt(Val(userResponse)))
         End If
 
         Select Case ServerMode
@@ -609,8 +610,11 @@ Module CoCoNet
         ' Make sure the client hasn't dropped off the face of the earth.
         Try
             numbytes = TcpClt.EndReceive(ar)
+        Catch ex As SocketException
+            ' The client reset the connection: hang up as when it closes it.
+            numbytes = 0
         Catch
-            ' Oops. Client dropped (errors propogated upward here). Return to listener.
+            ' The socket was closed here (hung up). Return to listener.
             Return
         End Try
 
@@ -632,12 +636,12 @@ Module CoCoNet
 
         Else
             ' We got data. Pass it on to the COM port.
-            If MdmCmdMode = False Then ProcessIncoming(numbytes)
+            If MdmCmdMode = False Then ProcessIncoming(RcvKept + numbytes)
 
         End If
 
         ' Keep receiving from the client.
-        TcpClt.BeginReceive(RcvBuf, 0, RcvBuf.Length, SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallback), RcvBuf)
+        TcpClt.BeginReceive(RcvBuf, RcvKept, RcvBuf.Length - RcvKept, SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallback), RcvBuf)
 
     End Sub
 
@@ -645,9 +649,16 @@ Module CoCoNet
         'This routine is used to process inbound data from the remote host to the coco3
 
         Dim q As Integer
+        RcvKept = 0
         For q = 0 To numbytes - 1
             Select Case RcvBuf(q) ' Check for TELNET command string leads (IAC)
                 Case TN_IAC
+                    ' A command cut off at the end of the chunk is kept at the start of RcvBuf, for the next chunk to finish.
+                    If q + 2 >= numbytes OrElse (RcvBuf(q + 1) = TN_SB AndAlso Array.IndexOf(RcvBuf, CByte(TN_SE), q + 2, numbytes - q - 2) < 0) Then
+                        RcvKept = numbytes - q
+                        Array.Copy(RcvBuf, q, RcvBuf, 0, RcvKept)
+                        Exit For
+                    End If
 
                     ' Found a TELNET IAC... 
                     ' we want to receive three bytes, and do something about whatever it wants us to do.
@@ -744,11 +755,14 @@ Module CoCoNet
                     WriteStatus("Remote initiated disconnect")
                 End If
             Catch ex As Exception
+                TcpClt.Close()
+                TcpClt = Nothing
                 WriteStatus("Locally initiated disconnect, already offline")
             End Try
         Else
             WriteStatus("Locally initiated disconnect, already offline")
         End If
+        RcvKept = 0
         MdmCmdMode = True
     End Sub
 
@@ -895,6 +909,8 @@ Module CoCoNet
                 If InStr(ser2, "+++", CompareMethod.Binary) Then ' Should initiate online mode and receive ATO if that is the case.
                     ' Start the timer that watches for command mode settings.
                     swGuardTimer.Start()
+                Else
+                    swGuardTimer.Stop() ' Data within the guard time: no escape.
                 End If
 
                 If MdmCmdMode Then
@@ -928,7 +944,7 @@ Module CoCoNet
             Ser.Write(x, 0, totalbytes)
         Catch ex As Exception
             WriteStatus(ex.Message)
-            Ser.Write(StrDup(totalbytes, Chr(totalbytes - 1)))
+            Ser.Write(StrDup(totalbytes, Chr(255)))
         End Try
     End Sub
 
@@ -1145,10 +1161,14 @@ Module CoCoNet
         Select Case Fields(0)
 
             Case "@DRIVE"
-                Dim drivenum As Double = Val(Fields(1))
-                Dim drivepathandfilename As String = Fields(2)
-                ' Mount Drive
-                MountCoCoNetDisk(drivenum, drivepathandfilename, True)
+                Try
+                    Dim drivenum As Double = Val(Fields(1))
+                    Dim drivepathandfilename As String = Fields(2)
+                    ' Mount Drive
+                    MountCoCoNetDisk(drivenum, drivepathandfilename, True)
+                Catch ex As Exception
+                    Ser.Write("E") ' No such drive, or no path.
+                End Try
 
             Case "@OPENFILE"
                 Dim output(0 To 3) As Byte
@@ -1156,33 +1176,37 @@ Module CoCoNet
                 output(1) = &H0
                 output(2) = &H0
                 output(3) = &H0
-                Dim filename As String = Fields(1)
+                Try
+                    Dim filename As String = Fields(1)
 
-                filename = filename.Replace(Chr(34), " "c)
-                filename = filename.Trim
+                    filename = filename.Replace(Chr(34), " "c)
+                    filename = filename.Trim
 
-                Dim FileKey As String = ""
-                If filename.ToLower.StartsWith("http://") Then
-                    ' We'll handle the output
-                    FileKey = Path.GetTempFileName
-                    SaveHTTPFile(filename, FileKey)
-                ElseIf filename.ToLower.StartsWith("ftp://") Then
-                    ' We'll handle the output
-                    FileKey = Path.GetTempFileName
-                    SaveFTPFile(filename, FileKey)
-                Else
-                    FileKey = filename
-                End If
-                FileForCoCo = FileKey
+                    Dim FileKey As String = ""
+                    If filename.ToLower.StartsWith("http://") Then
+                        ' We'll handle the output
+                        FileKey = Path.GetTempFileName
+                        SaveHTTPFile(filename, FileKey)
+                    ElseIf filename.ToLower.StartsWith("ftp://") Then
+                        ' We'll handle the output
+                        FileKey = Path.GetTempFileName
+                        SaveFTPFile(filename, FileKey)
+                    Else
+                        FileKey = filename
+                    End If
+                    FileForCoCo = FileKey
 
-                ' Find out how many bytes the file is.
-                ' Variable containing the file's length in bytes.
-                Dim flen As UInt32
-                Dim fileinf As New FileInfo(FileKey)
-                If File.Exists(FileKey) Then
-                    flen = CUInt(fileinf.Length)
-                    output = BitConverter.GetBytes(flen) 'convert 64 to 0,0,0,64
-                End If
+                    ' Find out how many bytes the file is.
+                    ' Variable containing the file's length in bytes.
+                    Dim flen As UInt32
+                    Dim fileinf As New FileInfo(FileKey)
+                    If File.Exists(FileKey) Then
+                        flen = CUInt(fileinf.Length)
+                        output = BitConverter.GetBytes(flen) 'convert 64 to 0,0,0,64
+                    End If
+                Catch ex As Exception
+                    ' No file named: it has no bytes.
+                End Try
 
                 ' Place the array back into the binary stream as CoCoNet understands it.
                 Dim h As Integer
@@ -1507,9 +1531,11 @@ Module CoCoNet
     End Sub
 
     Private Sub SaveHTTPFile(ByVal url As String, ByVal SaveFile As String)
+        Dim wrp As HttpWebResponse = Nothing
+        Dim bw As BinaryWriter = Nothing
         Try
             Dim wrq As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
-            Dim wrp As HttpWebResponse = CType(wrq.GetResponse(), HttpWebResponse)
+            wrp = CType(wrq.GetResponse(), HttpWebResponse)
             ' Stream object called "stream."
             Dim stream As Stream = wrp.GetResponseStream()
             Dim ldata(0 To 4096) As Byte
@@ -1522,7 +1548,7 @@ Module CoCoNet
 
             Dim FsDown As New FileStream(SaveFile, FileMode.CreateNew)
             ' Create a Binary Writer object (writer) attached to the FileStream object.
-            Dim bw As BinaryWriter = New BinaryWriter(FsDown)
+            bw = New BinaryWriter(FsDown)
 
             Do
                 ' As long as there is data to be read (bytes need not always be 4096)
@@ -1535,16 +1561,22 @@ Module CoCoNet
             bw.Close()
 
         Catch oops As Exception
-            ' Ignore download errors.
+            ' A failed download leaves no file, so that it is not taken for the one asked for.
+            If bw IsNot Nothing Then bw.Close()
+            File.Delete(SaveFile)
+        Finally
+            If wrp IsNot Nothing Then wrp.Close()
         End Try
 
     End Sub
 
     Private Sub SaveFTPFile(ByVal url As String, ByVal SaveFile As String)
+        Dim wrp As FtpWebResponse = Nothing
+        Dim bw As BinaryWriter = Nothing
         Try
             Dim wrq As FtpWebRequest = CType(WebRequest.Create(url), FtpWebRequest)
 
-            Dim wrp As FtpWebResponse = CType(wrq.GetResponse(), FtpWebResponse)
+            wrp = CType(wrq.GetResponse(), FtpWebResponse)
             ' Stream object called "stream."
             Dim stream As Stream = wrp.GetResponseStream()
             Dim ldata(0 To 4096) As Byte
@@ -1557,7 +1589,7 @@ Module CoCoNet
 
             Dim FsDown As New FileStream(SaveFile, FileMode.CreateNew)
             ' Create a Binary Writer object (writer) attached to the FileStream object.
-            Dim bw As BinaryWriter = New BinaryWriter(FsDown)
+            bw = New BinaryWriter(FsDown)
 
             Do
                 ' As long as there is data to be read (bytes need not always be 4096)
@@ -1570,7 +1602,11 @@ Module CoCoNet
             bw.Close()
 
         Catch oops As Exception
-            ' Ignore download errors.
+            ' A failed download leaves no file, so that it is not taken for the one asked for.
+            If bw IsNot Nothing Then bw.Close()
+            File.Delete(SaveFile)
+        Finally
+            If wrp IsNot Nothing Then wrp.Close()
         End Try
 
     End Sub
@@ -1660,8 +1696,8 @@ Module CoCoNet
         MdmCmdMode = False
         Dim remoteipe As IPEndPoint = New IPEndPoint(hciphostaddr, port)
         Try
-            TcpClt = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-            TcpClt.BeginConnect(remoteipe, New AsyncCallback(AddressOf DialOutConnected), Nothing)
+            TcpClt = New Socket(hciphostaddr.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
+            TcpClt.BeginConnect(remoteipe, New AsyncCallback(AddressOf DialOutConnected), TcpClt)
         Catch ex As SocketException
             ModemError(NO_DIAL_TONE)
             WriteStatus(ex.Message)
@@ -1669,10 +1705,12 @@ Module CoCoNet
 
     End Sub
     Private Sub DialOutConnected(ByVal ar As IAsyncResult)
+        If ar.AsyncState IsNot TcpClt Then Return ' Hung up before the call was answered.
         Try
             TcpClt.EndConnect(ar)
         Catch ex As SocketException
             WriteStatus(ex.Message)
+            TcpClt.Close()
             TcpClt = Nothing
             MdmCmdMode = True
             ModemError(NO_ANSWER)

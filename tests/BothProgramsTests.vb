@@ -18,8 +18,10 @@ Public Class BothProgramsTests
             Using peer As TcpClient = bbs.AcceptTcpClient(), s As NetworkStream = peer.GetStream()
                 s.ReadTimeout = 10000
                 Assert.Equal(vbCr & "1" & vbCr, coco.ReceiveText(3))
-                ' IAC DO NAWS, IAC DO ECHO and a line of text
-                s.Write(New Byte() {255, 253, 31, 255, 253, 1}.Concat(Encoding.ASCII.GetBytes("WELCOME" & vbCr)).ToArray())
+                ' IAC DO NAWS, IAC DO cut off from its ECHO by a pause, and a line of text
+                s.Write(New Byte() {255, 253, 31, 255, 253})
+                Threading.Thread.Sleep(500)
+                s.Write(New Byte() {1}.Concat(Encoding.ASCII.GetBytes("WELCOME" & vbCr)).ToArray())
                 Dim replies(14) As Byte
                 s.ReadExactly(replies)
                 ' WILL NAWS, the window size (40 by 24), WONT ECHO
@@ -64,16 +66,20 @@ Public Class BothProgramsTests
     End Sub
 
     <Theory, InlineData(1), InlineData(2)>
-    Public Sub Escape_ReturnsToCommandModeThenATHHangsUp(program As Integer)
+    Public Sub Escape_ReturnsToCommandModeAfterASecondOfSilenceThenATHHangsUp(program As Integer)
         Dim port As Integer = Coco.FreePort()
         Using coco As New Coco(program)
             coco.Start(Coco.Settings(program, port, 0), "Listening for calls")
             Using caller As New TcpClient("127.0.0.1", port), r As New StreamReader(caller.GetStream())
                 Assert.Equal(vbCr & "1" & vbCr, coco.ReceiveText(3))
                 coco.Send("+++")
+                Threading.Thread.Sleep(300)
+                coco.Send("MORE")
+                Assert.Equal("", coco.Rest())
+                coco.Send("+++")
                 Assert.Equal(vbCr & "0" & vbCr, coco.ReceiveText(3))
                 Assert.Equal(vbCr & "3" & vbCr, coco.Ask("ATH", 3))
-                Assert.Equal("+++", r.ReadToEnd())
+                Assert.Equal("+++MORE+++", r.ReadToEnd())
             End Using
         End Using
     End Sub
@@ -93,7 +99,7 @@ Public Class BothProgramsTests
     End Sub
 
     <Theory, InlineData(1), InlineData(2)>
-    Public Sub Drive_MountsLocalAndUrlImages_MissingAnswersE(program As Integer)
+    Public Sub Drive_MountsLocalAndUrlImages_MissingOrBadAnswersE(program As Integer)
         Using coco As New Coco(program)
             coco.MakeDisk("disk0.dsk")
             Dim remote As Byte() = Enumerable.Range(0, 161280).Select(Function(i) CByte(i Mod 251)).ToArray()
@@ -102,6 +108,9 @@ Public Class BothProgramsTests
             coco.Start(Coco.Settings(program))
             Assert.Equal("0", coco.Ask("@DRIVE::0::disk0.dsk", 1))
             Assert.Equal("E", coco.Ask("@DRIVE::1::nosuch.dsk", 1))
+            Assert.Equal("E", coco.Ask("@DRIVE::5::disk0.dsk", 1))
+            Assert.Equal("E", coco.Ask("@DRIVE::1::", 1))
+            Assert.Equal("E", coco.Ask("@DRIVE::1::http://127.0.0.1:" & Coco.FreePort() & "/none.dsk", 1))
             If program = 2 Then Assert.Equal("0", coco.Ask("DRIVE::1::disk0.dsk", 1))
             Dim url As String = Nothing
             Using web As HttpListener = Coco.ServeHttp(remote, url)
@@ -109,6 +118,7 @@ Public Class BothProgramsTests
             End Using
             Dim ftp As Process = Coco.ServeFtp(coco.PathOf("ftp"), url)
             Try
+                Assert.Equal("E", coco.Ask("@DRIVE::3::" & url & "none.dsk", 1))
                 Assert.Equal("0", coco.Ask("@DRIVE::3::" & url & "remote.dsk", 1))
             Finally
                 ftp.Kill()
@@ -159,6 +169,7 @@ Public Class BothProgramsTests
                 Assert.Equal("0003", coco.Ask("@OPENFILE::" & url, 4))
             End Using
             Assert.Equal("69", coco.Ask("!BYTI$ 1", 2))
+            Assert.Equal("0000", coco.Ask("@OPENFILE::", 4))
         End Using
     End Sub
 

@@ -47,7 +47,7 @@ Public Class Program1Tests
     End Sub
 
     <Fact>
-    Public Sub UDrive_ReadsAndWritesDrivePakSectors()
+    Public Sub UDrive_ReadsAndWritesDrivePakSectors_AMissingImageStillAnswers()
         Using coco As New Coco(1)
             File.WriteAllBytes(coco.PathOf("drivepak.img"), New Byte(65535) {})
             coco.Start(Coco.Settings(1, mode:=2))
@@ -66,6 +66,12 @@ Public Class Program1Tests
             Assert.Equal({&H6}, coco.Receive(1))
             coco.Send({&H40, &H48, 0, 0, 0, 9})
             Assert.Equal(half, coco.Receive(256))
+            ' with the image gone, a read still answers its 512 bytes
+            File.Delete(coco.PathOf("drivepak.img"))
+            coco.Send({&H40, &H52, 0, 0, 5})
+            coco.Receive(512)
+            coco.Send({&H55})
+            Assert.Equal({&H6}, coco.Receive(1))
         End Using
     End Sub
 
