@@ -430,7 +430,7 @@ Module coconet
         RcvBuf = CType(ar.AsyncState, Byte())
         Try
             recvByt = TcpClt.EndReceive(ar)
-        Catch ex As Net.Sockets.SocketException
+        Catch ex As Net.Sockets.SocketException When ex.SocketErrorCode = Net.Sockets.SocketError.ConnectionReset
             recvByt = 0 'the host reset the connection: hang up as on a close
         Catch
             Exit Sub 'might occur if another site tries to connect why

@@ -610,7 +610,7 @@ Module CoCoNet
         ' Make sure the client hasn't dropped off the face of the earth.
         Try
             numbytes = TcpClt.EndReceive(ar)
-        Catch ex As SocketException
+        Catch ex As SocketException When ex.SocketErrorCode = SocketError.ConnectionReset
             ' The client reset the connection: hang up as when it closes it.
             numbytes = 0
         Catch

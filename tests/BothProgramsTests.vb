@@ -72,6 +72,8 @@ Public Class BothProgramsTests
             coco.Start(Coco.Settings(program, port, 0), "Listening for calls")
             Using caller As New TcpClient("127.0.0.1", port), r As New StreamReader(caller.GetStream())
                 Assert.Equal(vbCr & "1" & vbCr, coco.ReceiveText(3))
+                caller.GetStream().Write(Encoding.ASCII.GetBytes("HELLO" & vbCr), 0, 6)
+                Assert.Equal("HELLO" & vbCr, coco.ReceiveText(6))
                 coco.Send("+++")
                 Threading.Thread.Sleep(300)
                 coco.Send("MORE")
@@ -79,6 +81,7 @@ Public Class BothProgramsTests
                 coco.Send("+++")
                 Assert.Equal(vbCr & "0" & vbCr, coco.ReceiveText(3))
                 Assert.Equal(vbCr & "3" & vbCr, coco.Ask("ATH", 3))
+                Assert.Equal("", coco.Rest())
                 Assert.Equal("+++MORE+++", r.ReadToEnd())
             End Using
         End Using
