@@ -757,7 +757,7 @@ Module coconet
             port = Val(Mid(cmd, InStr(cmd, ":") + 1))
             cmd = cmd.Remove(cmd.IndexOf(":"))
         Else
-            port = TN_SNDL
+            port = 23
         End If
         'extend #2: handle CoCoNet's AT commands to accept host in IP address form
         Dim readingIPAddrTemp As Boolean = True

@@ -163,7 +163,7 @@ Module CoCoNet
     Private LineSize As Integer ' How many characters on the user's screen? Default = 80
 
     ' Active Telnet comport handling.
-    Private TcpPort As Integer = TN_SNDL
+    Private TcpPort As Integer = 23
     Private TcpSvr As Socket
     Private TcpClt As Socket
     Private TcpMsg As Socket
@@ -1645,7 +1645,7 @@ Module CoCoNet
             port = CInt(Val(Mid(cmd, (InStr(cmd, ":") + 1))))
             cmd = cmd.Remove(cmd.IndexOf(":"))
         Else
-            port = TN_SNDL
+            port = 23
         End If
         Dim allDigits As Boolean = True
         Dim i As Integer
