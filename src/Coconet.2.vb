@@ -409,7 +409,7 @@ Module coconet
             TcpClt.BeginReceive(RcvBuf, 0, RcvBuf.Length, Net.Sockets.SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallback), RcvBuf)
             MdmCmdMode = False 'we host connected
             MdmHookState = ModemHookState.OffHook
-            ModemError(1)
+            ModemError(CONNECT)
         Else
             'We already have a connection
             TcpMsg = TcpSvr.EndAccept(ar)
@@ -442,7 +442,7 @@ Module coconet
             MdmHookState = ModemHookState.OnHook
             Ser.DtrEnable = True
             Ser.RtsEnable = True
-            ModemError(3)
+            ModemError(NO_CARRIER)
             Exit Sub
         Else
             If Not MdmCmdMode Then
@@ -528,13 +528,13 @@ Module coconet
         TcpClt.Send(byt, byt.Length, Net.Sockets.SocketFlags.None)
     End Sub
     Private Sub HangUp(ByVal local As Boolean)
-        MdmErr = 0
+        MdmErr = OK
         If TcpClt IsNot Nothing Then
             Try
                 TcpClt.Shutdown(Net.Sockets.SocketShutdown.Both)
                 TcpClt.Close()
                 TcpClt = Nothing
-                MdmErr = 3 'NO CARRIER
+                MdmErr = NO_CARRIER
                 If local Then
                     WriteStatus("Locally initiated disconnect")
                 Else
@@ -586,7 +586,7 @@ Module coconet
     End Sub
 
     Private Sub ProcessMdmCmd(ByVal CmdStr As String)
-        MdmErr = 0 'okay assume it's okay
+        MdmErr = OK 'assume it's okay
         MdmCmdStr += CmdStr
         If MdmEcho = ModemEcho.EchoOn Then Ser.Write(CmdStr) 'echo'em back if required
         If Right(MdmCmdStr, 1) <> vbCr Then Exit Sub 'wait for a full AT*
@@ -647,13 +647,13 @@ Module coconet
         If InStr(MdmCmdStr, "ATI") Then
             Ser.Write("Internet Modem Emulator v" + ver + " by Jordan Miles" + vbCr)
             Ser.Write("with CoCoNet v1.00 by Casey Reed" + vbCr)
-            MdmErr = 0
+            MdmErr = OK
             MdmCmdStr = ""
         End If
 
         If InStr(MdmCmdStr, "AT&V") Then
             Ser.Write("This will be our &V display page." + vbCr)
-            MdmErr = 0
+            MdmErr = OK
             MdmCmdStr = ""
         End If
 
@@ -733,7 +733,7 @@ Module coconet
         If MdmResultCodes = ModemResultCodes.Enabled Then
             If MdmResultCodeFormat = ModemResultCodeFormat.Text Then
                 Ser.Write(vbCr & MdmErrorCode(code))
-                If code = 1 Then Ser.Write(" " & MdmBaud)
+                If code = CONNECT Then Ser.Write(" " & MdmBaud)
                 Ser.Write(vbCr)
             Else
                 Ser.Write(vbCr & code & vbCr)
@@ -851,7 +851,7 @@ SkipIPformatting: 'label
         swGuardTimer.Stop()
         If Ser.BytesToRead < 1 Then
             MdmCmdMode = True
-            ModemError(0)
+            ModemError(OK)
         Else
             MdmCmdMode = False
             If Not TcpClt Is Nothing Then
