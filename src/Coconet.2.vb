@@ -608,7 +608,7 @@ Module coconet
             MdmCmdStr = ""
             Exit Sub
         End If
-        'extend #1: handle commands to mount disk images bypassing '@'-symbol
+        'handle commands to mount disk images bypassing '@'-symbol
         If MdmCmdStr.StartsWith("DRIVE") Then
             MdmCmdStr = "@" & MdmCmdStr
             CoCoNetColonDelimited(MdmCmdStr)
@@ -759,7 +759,7 @@ Module coconet
         Else
             port = 23
         End If
-        'extend #2: handle CoCoNet's AT commands to accept host in IP address form
+        'handle CoCoNet's AT commands to accept host in IP address form
         Dim readingIPAddrTemp As Boolean = True
         Dim chkValidIpCharPtr As Integer
         'START: determine whether hostname/ip address is given or not?
@@ -1065,7 +1065,7 @@ SkipIPformatting: 'label
         End Try
 
     End Sub
-    'extend ::FTP support
+    'FTP support
     Private Sub SaveFTPFile(ByVal url As String, ByVal SaveFile As String)
         'This function writes the requested file from the web for later reading by coco
         Dim myresponse As System.Net.FtpWebResponse = Nothing
