@@ -191,12 +191,12 @@ Module CoCoNet
     Public Sub ShellandWait(ByVal ProcessPath As String)
         ' Fired off Imgtool, Unzip, or Appl.exe -- whatever, any file identified.
         Try
-            Dim o As New Process
-            o.StartInfo.FileName = ProcessPath
-            o.StartInfo.WindowStyle = ProcessWindowStyle.Normal
-            o.Start()
-            o.WaitForExit()
-            o.Close()
+            Dim myProcess As New Process
+            myProcess.StartInfo.FileName = ProcessPath
+            myProcess.StartInfo.WindowStyle = ProcessWindowStyle.Normal
+            myProcess.Start()
+            myProcess.WaitForExit()
+            myProcess.Close()
         Catch
             MessageBox.Show("Could not start process " & ProcessPath, "Error")
         End Try
@@ -665,8 +665,8 @@ Module CoCoNet
 
                     ' Reply from here should look like IAC/x/y where IAC = 255 (escape code), x = 253, 252, 251, etc, and y
                     ' is the option we are actively negotiating with.
-                    Dim gotLSOcmd(0 To 2) As Byte ' Holder for return/reply.
-                    gotLSOcmd(0) = TN_IAC ' Send an RFC 854 Telnet IAC (Supercharacter)
+                    Dim telnetReply(0 To 2) As Byte ' Holder for return/reply.
+                    telnetReply(0) = TN_IAC ' Send an RFC 854 Telnet IAC (Supercharacter)
                     q += 1 ' Should now be pointing to the next character in the buffer (the number of the TELNET Option requested)
                     Select Case RcvBuf(q)
 
@@ -683,34 +683,34 @@ Module CoCoNet
                             q += 1
                             Select Case RcvBuf(q)
                                 Case TN_NAWS
-                                    gotLSOcmd(1) = TN_WILL
-                                    gotLSOcmd(2) = RcvBuf(q)
-                                    SendBytesToHost(gotLSOcmd)
+                                    telnetReply(1) = TN_WILL
+                                    telnetReply(2) = RcvBuf(q)
+                                    SendBytesToHost(telnetReply)
                                     SetLineSize()
                                 Case Else ' We could use a case here for each option we wish to negotiate.
                                     ' Or just send back a WONT if it's not defined here.
-                                    gotLSOcmd(1) = TN_WONT
-                                    gotLSOcmd(2) = RcvBuf(q)
-                                    SendBytesToHost(gotLSOcmd)
+                                    telnetReply(1) = TN_WONT
+                                    telnetReply(2) = RcvBuf(q)
+                                    SendBytesToHost(telnetReply)
                             End Select
 
                         Case TN_DONT
-                            gotLSOcmd(1) = TN_WONT
+                            telnetReply(1) = TN_WONT
                             q += 1
-                            gotLSOcmd(2) = RcvBuf(q)
-                            SendBytesToHost(gotLSOcmd)
+                            telnetReply(2) = RcvBuf(q)
+                            SendBytesToHost(telnetReply)
 
                         Case TN_WILL
-                            gotLSOcmd(1) = TN_DONT
+                            telnetReply(1) = TN_DONT
                             q += 1
-                            gotLSOcmd(2) = RcvBuf(q)
-                            SendBytesToHost(gotLSOcmd)
+                            telnetReply(2) = RcvBuf(q)
+                            SendBytesToHost(telnetReply)
 
                         Case TN_WONT
-                            gotLSOcmd(1) = TN_DONT
+                            telnetReply(1) = TN_DONT
                             q += 1
-                            gotLSOcmd(2) = RcvBuf(q)
-                            SendBytesToHost(gotLSOcmd)
+                            telnetReply(2) = RcvBuf(q)
+                            SendBytesToHost(telnetReply)
 
                     End Select
 
@@ -781,9 +781,7 @@ Module CoCoNet
 
     Private Sub SerClosedEvent(ByVal sender As Object, ByVal e As SerialErrorReceivedEventArgs) Handles Ser.ErrorReceived
         ' Retrieve the error type. 
-        Dim x As SerialError = e.EventType
-        Dim whopee As String = x.ToString
-        WriteStatus(whopee)
+        WriteStatus(e.EventType.ToString)
         Ser.DiscardInBuffer()
         MdmCmdStr = ""
         DpCmd.Clear()
@@ -893,20 +891,19 @@ Module CoCoNet
                 'responses starting with ! are space-delimited fields
                 'responses starting with @ are colon-delimited fields
                 'client command string
-                Dim ser3 As String = System.Text.Encoding.ASCII.GetString(XmtBuf, 0, SerByt)
-                Dim ser4 As String = ser3
+                Dim rcvStr As String = System.Text.Encoding.ASCII.GetString(XmtBuf, 0, SerByt)
 
-                ser4 = Regex.Replace(ser4, "[^\u000D-\u007F]", String.Empty)
-                MdmCmdStr += ser4
+                rcvStr = Regex.Replace(rcvStr, "[^\u000D-\u007F]", String.Empty)
+                MdmCmdStr += rcvStr
 
                 ProcessCoCoNetCommand(MdmCmdStr)
 
             Case SERVERMODE_MODEM
                 Ser.Read(XmtBuf, 0, SerByt)
-                Dim ser2 As String = System.Text.Encoding.ASCII.GetString(XmtBuf, 0, SerByt)
+                Dim rcvStr As String = System.Text.Encoding.ASCII.GetString(XmtBuf, 0, SerByt)
 
                 ' See if it's an escape sequence first.
-                If InStr(ser2, "+++", CompareMethod.Binary) Then ' Should initiate online mode and receive ATO if that is the case.
+                If InStr(rcvStr, "+++", CompareMethod.Binary) Then ' Should initiate online mode and receive ATO if that is the case.
                     ' Start the timer that watches for command mode settings.
                     swGuardTimer.Start()
                 Else
@@ -914,7 +911,7 @@ Module CoCoNet
                 End If
 
                 If MdmCmdMode Then
-                    ProcessModemCmd(ser2)
+                    ProcessModemCmd(rcvStr)
                 Else
                     If TcpClt Is Nothing Then Exit Sub
 
@@ -1336,8 +1333,8 @@ Module CoCoNet
                 ' Returns sector data in Little Endian ordering
                 Try
                     Dim pos As Double = Val("&H" & Fields(1))
-                    Dim drivenumA As New FileInfo(FileForCoCo)
-                    If drivenumA.Exists Then
+                    Dim fileinf As New FileInfo(FileForCoCo)
+                    If fileinf.Exists Then
                         Dim FileTempData As New FileStream(FileForCoCo, FileMode.Open, FileAccess.Read, FileShare.None, 1, FileOptions.RandomAccess)
                         Dim imagesize As UInt32 = FileTempData.Length
                         'Round the size up to the next multiple of 256.
@@ -1368,8 +1365,8 @@ Module CoCoNet
                 Dim RetByte As Byte = 0
                 Try
                     Dim byteoffset As Double = Val("&H" & Fields(1))
-                    Dim drivenumB As New FileInfo(FileForCoCo)
-                    If drivenumB.Exists Then ' Check first to see if the file is there (save memory)
+                    Dim fileinf As New FileInfo(FileForCoCo)
+                    If fileinf.Exists Then ' Check first to see if the file is there (save memory)
                         Dim FileTempDataB As New FileStream(FileForCoCo, FileMode.Open, FileAccess.Read, FileShare.None, 1, FileOptions.RandomAccess)
                         ' Find out if the requested byte is within the bounds of the image
                         If byteoffset < FileTempDataB.Length Then
@@ -1448,7 +1445,7 @@ Module CoCoNet
 
                     fs.Close()
                     Ser.Write("0") ' Return success ACK
-                Catch ex2 As Exception
+                Catch ex As Exception
                     Console.WriteLine("Error while receiving sector from client")
                     Ser.Write("E")
                 End Try
@@ -1472,9 +1469,9 @@ Module CoCoNet
                     fs.Write(SectorBuffer, 0, 256)
                     fs.Close()
                     Ser.Write("0") ' Return success ACK
-                Catch ex3 As Exception
+                Catch ex As Exception
                     Console.WriteLine("Error while receiving sector from client")
-                    Console.WriteLine(ex3.Message)
+                    Console.WriteLine(ex.Message)
                     Ser.ReadExisting()
                     Ser.Write("E")
                 End Try
@@ -1670,20 +1667,20 @@ Module CoCoNet
         End If
 
         ' Convert the name as presented to a valid IP address.
-        Dim hciphostaddr As System.Net.IPAddress
-        Dim hciponlyname As String
+        Dim hostIP As System.Net.IPAddress
+        Dim dialHost As String
         Try
             ' Retrieve the remote IP address.
-            hciphostaddr = System.Net.Dns.GetHostEntry(cmd).AddressList(0)
+            hostIP = System.Net.Dns.GetHostEntry(cmd).AddressList(0)
             Try
                 ' See if we can revert the IP address, if present, into a name that's something other than the IP address.
-                hciponlyname = System.Net.Dns.GetHostEntry(hciphostaddr).HostName
+                dialHost = System.Net.Dns.GetHostEntry(hostIP).HostName
             Catch
                 ' We didn't get a name. Make it equal to the IP address.
-                hciponlyname = cmd
+                dialHost = cmd
             End Try
             ' Alert the user we will be dialing out.
-            WriteStatus("Dialing: " & hciponlyname & " (" & hciphostaddr.ToString & ") on port " & port.ToString)
+            WriteStatus("Dialing: " & dialHost & " (" & hostIP.ToString & ") on port " & port.ToString)
 
         Catch ex As SocketException
 
@@ -1694,9 +1691,9 @@ Module CoCoNet
 
         End Try
         MdmCmdMode = False
-        Dim remoteipe As IPEndPoint = New IPEndPoint(hciphostaddr, port)
+        Dim remoteipe As IPEndPoint = New IPEndPoint(hostIP, port)
         Try
-            TcpClt = New Socket(hciphostaddr.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
+            TcpClt = New Socket(hostIP.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
             TcpClt.BeginConnect(remoteipe, New AsyncCallback(AddressOf DialOutConnected), TcpClt)
         Catch ex As SocketException
             ModemError(NO_DIAL_TONE)
