@@ -177,9 +177,9 @@ Module coconet
         Dim sParam() As String
         Dim i As Short
         Dim BaudOK As Boolean
-        Dim bitsOK As Boolean
-        Dim portOK As Boolean
-        Dim parityOK As Boolean
+        Dim comPortOK As Boolean
+        Dim tcpPortOK As Boolean
+        Dim dataBitsOK As Boolean
         Dim stopOK As Boolean
         Dim kvp As String
         Dim strHdr As String = "COCONET SERVER 1.28 BETA - WWW.MODEMSERVER.EXAMPLE"
@@ -194,9 +194,9 @@ Module coconet
         "to help correct any problems." + vbCrLf)
         uDrive = False
         BaudOK = False
-        portOK = False
-        bitsOK = False
-        parityOK = False
+        tcpPortOK = False
+        comPortOK = False
+        dataBitsOK = False
         stopOK = False
         AppPath = My.Application.Info.DirectoryPath
         If Not AppPath.EndsWith("\") Then
@@ -280,17 +280,17 @@ Module coconet
                         uDrive = CBool(sParam(1))
                     Case "TCPPORT"
                         TcpPort = CInt(sParam(1))
-                        portOK = True
+                        tcpPortOK = True
                     Case "COMPORT"
                         Ser.PortName = "COM" & Trim(sParam(1))
-                        bitsOK = True
+                        comPortOK = True
                     Case "BAUD"
                         Ser.BaudRate = CInt(sParam(1))
                         MdmBaud = Trim(sParam(1))
                         BaudOK = True
                     Case "DATABITS"
                         Ser.DataBits = CInt(sParam(1))
-                        parityOK = True
+                        dataBitsOK = True
                     Case "PARITY"
                         If (sParam(1) = "None") Then Ser.Parity = IO.Ports.Parity.None
                         If (sParam(1) = "Odd") Then Ser.Parity = IO.Ports.Parity.Odd
@@ -332,12 +332,12 @@ Module coconet
                 End Select
             Next i
         End If
-        If Not portOK Then
+        If Not tcpPortOK Then
             Console.Write("TCP Port (" & CStr(TcpPort) & ")= ")
             sVal = Console.ReadLine()
             If sVal.Length <> 0 Then TcpPort = CInt(sVal)
         End If
-        If Not bitsOK Then
+        If Not comPortOK Then
             Console.Write("COM Port (" & CStr(Ser.PortName) & ")= ")
             sVal = Console.ReadLine()
             If sVal.Length <> 0 Then
@@ -760,7 +760,7 @@ Module coconet
             port = 23
         End If
         'handle CoCoNet's AT commands to accept host in IP address form
-        Dim readingIPAddrTemp As Boolean = True
+        Dim allDigits As Boolean = True
         Dim chkValidIpCharPtr As Integer
         'START: determine whether hostname/ip address is given or not?
         If cmd.Contains(".") Then GoTo SkipIPformatting
@@ -770,7 +770,7 @@ Module coconet
         Do While chkValidIpCharPtr <= 12
             If Not (Mid(cmd, chkValidIpCharPtr, 1) >= "0" And Mid(cmd, chkValidIpCharPtr, 1) <= "9") Then
                 ' invalid character in incoming data was found
-                readingIPAddrTemp = False
+                allDigits = False
                 Exit Do
             End If
             chkValidIpCharPtr += 1
@@ -778,7 +778,7 @@ Module coconet
         'check if above loop was terminated not by above break statement but by Do while loop condition
 
         'STOP  : showing host's ip address is given instead of hostname
-        If readingIPAddrTemp Then
+        If allDigits Then
             cmd = cmd.Insert(9, ".")
             cmd = cmd.Insert(6, ".")
             cmd = cmd.Insert(3, ".")
@@ -833,8 +833,8 @@ SkipIPformatting: 'label
         If ar.AsyncState IsNot TcpClt Then Exit Sub 'hung up before the call was answered
         Try
             TcpClt.EndConnect(ar)
-        Catch sKey As Net.Sockets.SocketException
-            WriteStatus(sKey.Message)
+        Catch ex As Net.Sockets.SocketException
+            WriteStatus(ex.Message)
             TcpClt.Close()
             TcpClt = Nothing
             MdmCmdMode = True
@@ -931,7 +931,7 @@ SkipIPformatting: 'label
                 End Try
             Case "@OPENFILE"
                 'alphanumerically tokenise standard virtual file
-                Dim starOFF() As Byte = {0, 0, 0, 0}
+                Dim sizeBytes() As Byte = {0, 0, 0, 0}
                 'file format to transfer file size in bytes - simply an unsigned long
                 Try
                     Dim filePath As String = sArray(1)
@@ -948,16 +948,16 @@ SkipIPformatting: 'label
                         tempFile = filePath
                     End If
                     FileForCoCo = tempFile
-                    Dim OFfi As New System.IO.FileInfo(tempFile)
+                    Dim fi As New System.IO.FileInfo(tempFile)
                     If System.IO.File.Exists(tempFile) Then
-                        Dim fileSize As UInt32 = OFfi.Length
-                        starOFF = System.BitConverter.GetBytes(fileSize)
+                        Dim fileSize As UInt32 = fi.Length
+                        sizeBytes = System.BitConverter.GetBytes(fileSize)
                     End If
                 Catch ex As Exception
                     'no file named: it has no bytes
                 End Try
                 For byI As Integer = 3 To 0 Step -1
-                    Ser.Write(CStr(starOFF(byI)))
+                    Ser.Write(CStr(sizeBytes(byI)))
                 Next
             Case "@SAVER"
                 Try
