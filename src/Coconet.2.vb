@@ -272,7 +272,7 @@ Module coconet
         If sArgs.Length = 0 Then
             Console.WriteLine("Use BAUD=##### COMPORT=## STOPBITS=# TCPPORT=#### PARITY=### DRIVE#=filename DATABITS=#")
         Else
-            For i = 0 To CShort(sArgs.Length - 1)
+            For i = 0 To sArgs.Length - 1
                 sParam = Split(sArgs(i), "=")
                 kvp = sParam(0).ToUpper
                 Select Case kvp
@@ -333,12 +333,12 @@ Module coconet
             Next i
         End If
         If Not tcpPortOK Then
-            Console.Write("TCP Port (" & CStr(TcpPort) & ")= ")
+            Console.Write("TCP Port (" & TcpPort & ")= ")
             sVal = Console.ReadLine()
             If sVal.Length <> 0 Then TcpPort = CInt(sVal)
         End If
         If Not comPortOK Then
-            Console.Write("COM Port (" & CStr(Ser.PortName) & ")= ")
+            Console.Write("COM Port (" & Ser.PortName & ")= ")
             sVal = Console.ReadLine()
             If sVal.Length <> 0 Then
                 If Not sVal.StartsWith("COM") Then sVal = "COM" & sVal
@@ -346,7 +346,7 @@ Module coconet
             End If
         End If
         If Not BaudOK Then
-            Console.Write("Baud Rate (" & CStr(Ser.BaudRate) & ")= ")
+            Console.Write("Baud Rate (" & Ser.BaudRate & ")= ")
             sVal = Console.ReadLine()
             If sVal.Length <> 0 Then
                 Ser.BaudRate = CInt(Val(sVal))
@@ -355,7 +355,7 @@ Module coconet
         If Not stopOK Then
             Console.Write("CoCoNet-SIO uses 2 stop bits" & vbCrLf)
             Console.Write("CoCoNet-6551 uses 1 stop bit" & vbCrLf)
-            Console.Write("Stop Bits (" & CStr(CInt(Ser.StopBits)) & ")= ")
+            Console.Write("Stop Bits (" & CInt(Ser.StopBits) & ")= ")
             sVal = Console.ReadLine()
             If sVal.Length <> 0 Then
                 Ser.StopBits = If(Val(sVal) = 1.5, IO.Ports.StopBits.OnePointFive, CInt(Val(sVal)))
@@ -363,8 +363,8 @@ Module coconet
         End If
         Console.WriteLine("")
         WriteStatus("Opening " & Ser.PortName & "," & _
-        CStr(Ser.BaudRate) & "," & CStr(Ser.DataBits) & "," & _
-        (Ser.Parity).ToString & "," & CStr(CInt(Ser.StopBits)) & "," & _
+        Ser.BaudRate & "," & Ser.DataBits & "," & _
+        (Ser.Parity).ToString & "," & CInt(Ser.StopBits) & "," & _
         (Ser.Handshake).ToString)
         Try
             Ser.Open()
@@ -399,13 +399,13 @@ Module coconet
         TcpSvr.Bind(localEndPoint)
         TcpSvr.Listen(2) 'say, 2 clients are allowed to connect
         TcpSvr.BeginAccept(New AsyncCallback(AddressOf AcceptCallback), TcpSvr)
-        WriteStatus("Listening for calls on TCP Port " & CStr(TcpPort))
+        WriteStatus("Listening for calls on TCP Port " & TcpPort)
     End Sub
     Private Sub AcceptCallback(ByVal ar As System.IAsyncResult)
         If System.Threading.Thread.CurrentThread.Name Is Nothing Then System.Threading.Thread.CurrentThread.Name = "AcceptCallback"
         If TcpClt Is Nothing And MdmHookState = ModemHookState.OnHook Then
             TcpClt = TcpSvr.EndAccept(ar)
-            WriteStatus("Connected to " & CType(TcpClt.RemoteEndPoint, Net.IPEndPoint).ToString)
+            WriteStatus("Connected to " & TcpClt.RemoteEndPoint.ToString)
             TcpClt.BeginReceive(RcvBuf, 0, RcvBuf.Length, Net.Sockets.SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallback), RcvBuf)
             MdmCmdMode = False 'we host connected
             MdmHookState = ModemHookState.OffHook
@@ -414,13 +414,13 @@ Module coconet
             'We already have a connection
             TcpMsg = TcpSvr.EndAccept(ar)
             TcpMsg.Send(msg)
-            WriteStatus("Sent busy message to " & CType(TcpMsg.RemoteEndPoint, Net.IPEndPoint).ToString)
+            WriteStatus("Sent busy message to " & TcpMsg.RemoteEndPoint.ToString)
             TcpMsg.Shutdown(Net.Sockets.SocketShutdown.Both)
             TcpMsg.Close()
             TcpMsg = Nothing
         End If
         TcpSvr.BeginAccept(New AsyncCallback(AddressOf AcceptCallback), TcpSvr)
-        WriteStatus("Listening for calls on TCP Port " & CStr(TcpPort))
+        WriteStatus("Listening for calls on TCP Port " & TcpPort)
     End Sub
 
     Private Sub ReceiveCallback(ByVal ar As System.IAsyncResult)
@@ -452,10 +452,8 @@ Module coconet
         TcpClt.BeginReceive(RcvBuf, RcvKept, RcvBuf.Length - RcvKept, Net.Sockets.SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallback), RcvBuf)
     End Sub
     Public Sub ProcessIncoming(ByVal numbytes As Integer)
-        Dim znum As Integer
-        znum = 0
         RcvKept = 0
-        For zz As Integer = znum To numbytes - 1
+        For zz As Integer = 0 To numbytes - 1
             Select Case RcvBuf(zz)
                 Case TN_IAC 'process inhibition command
                     'a command cut off at the end of the chunk is kept at the start of RcvBuf, for the next chunk to finish
@@ -615,11 +613,11 @@ Module coconet
             MdmCmdStr = ""
             Exit Sub
         End If
-        Dim strTrm As String = MdmCmdStr.Replace("+", "")
+        MdmCmdStr = MdmCmdStr.Replace("+", "")
         'now, above filtration does not affect standard AT command set
         'in following if clauses which take into account the '+' accordingly
         'this is taken cared of by the following statement
-        MdmCmdStr = strTrm.Trim(Chr(13))
+        MdmCmdStr = MdmCmdStr.Trim(Chr(13))
         ' data received is totally unknown to this server
         ' hence, discarding it to 
         ' prevent AT*garbage-commmand...* catastrophe
@@ -1050,7 +1048,7 @@ SkipIPformatting: 'label
             br = New IO.BinaryWriter(fs)
             'now get the data
             Do
-                nrecvd = responsestream.Read(buf, 0, CInt(4096))
+                nrecvd = responsestream.Read(buf, 0, 4096)
                 If nrecvd > 0 Then
                     br.Write(buf, 0, nrecvd)
                 End If
@@ -1083,7 +1081,7 @@ SkipIPformatting: 'label
             br = New IO.BinaryWriter(fs)
             'now get the data
             Do
-                nrecvd = responsestream.Read(buf, 0, CInt(4096))
+                nrecvd = responsestream.Read(buf, 0, 4096)
                 If nrecvd > 0 Then
                     br.Write(buf, 0, nrecvd)
                 End If

@@ -241,7 +241,6 @@ Module CoCoNet
 
         Dim userResponse As String
 
-        Const SPACER As String = " "
         Dim sMsg As String = "COCONET SERVER " & Application.ProductVersion & " ALPHA"
         Console.Title = sMsg
         Console.BackgroundColor = ConsoleColor.DarkGreen
@@ -562,7 +561,7 @@ Module CoCoNet
         If TcpClt Is Nothing And MdmHookState = ModemHookState.OnHook Then
             ' No client. Accepting this client.
             TcpClt = TcpSvr.EndAccept(ar)
-            WriteStatus("Connected to " & CType(TcpClt.RemoteEndPoint, System.Net.IPEndPoint).ToString)
+            WriteStatus("Connected to " & TcpClt.RemoteEndPoint.ToString)
 
             ' Initialize buffers and begin receiving.
             TcpClt.BeginReceive(RcvBuf, 0, RcvBuf.Length, SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallback), RcvBuf)
@@ -575,7 +574,7 @@ Module CoCoNet
             ' Client already exists. GO AWAY!
             TcpMsg = TcpSvr.EndAccept(ar)
             TcpMsg.Send(msg)
-            WriteStatus("Sent busy message to " & CType(TcpMsg.RemoteEndPoint, System.Net.IPEndPoint).ToString)
+            WriteStatus("Sent busy message to " & TcpMsg.RemoteEndPoint.ToString)
 
             TcpMsg.Shutdown(SocketShutdown.Both)
             TcpMsg.Close()
@@ -730,10 +729,8 @@ Module CoCoNet
     End Sub
 
     Private Sub SetLineSize()
-        Dim buf() As Byte
-        Dim TempString() As Byte = {TN_IAC, TN_SB, TN_NAWS, CByte(LineSize \ 256), _
+        Dim buf() As Byte = {TN_IAC, TN_SB, TN_NAWS, CByte(LineSize \ 256), _
             CByte(LineSize Mod 256), 0, TN_TERM, TN_IAC, TN_SE}
-        buf = TempString
         SendBytesToHost(buf)
     End Sub
 
@@ -1618,8 +1615,8 @@ Module CoCoNet
                 If code = CONNECT Then Ser.Write(" " & MdmBaud)
                 Ser.Write(vbCr)
             Else
-                Ser.Write(vbCr & CType(code, String) & vbCr)
-                WriteStatus("MdmErrCode: " & CType(code, String))
+                Ser.Write(vbCr & code & vbCr)
+                WriteStatus("MdmErrCode: " & code)
             End If
 
         End If
